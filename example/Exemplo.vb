@@ -1,0 +1,29 @@
+''' <summary>
+''' Calls ClasseNFEImp as a late-bound COM caller would: each line of standard input is a method's
+''' name and its arguments, separated by tabs. Prints what each call returns, and runs the message
+''' loop while the forms it opened are open.
+''' </summary>
+Module Exemplo
+    <STAThread()>
+    Sub Main()
+        Dim NFE As Object = New ClasseNFEImp
+        Dim Linha As String = Console.ReadLine()
+        Do While Not (Linha Is Nothing)
+            If Trim(Linha) <> "" Then
+                Dim Partes As String() = Split(Linha, vbTab)
+                Dim Argumentos(UBound(Partes) - 1) As Object
+                Array.Copy(Partes, 1, Argumentos, 0, UBound(Partes))
+                Try
+                    Console.WriteLine(Partes(0) & ": " & CStr(CallByName(NFE, Partes(0), CallType.Method, Argumentos)))
+                Catch ex As Exception
+                    Console.WriteLine(Partes(0) & ": erro " & ex.GetBaseException().Message)
+                End Try
+                Do While Application.OpenForms.Count > 0
+                    Application.DoEvents()
+                    Threading.Thread.Sleep(20)
+                Loop
+            End If
+            Linha = Console.ReadLine()
+        Loop
+    End Sub
+End Module

@@ -1,0 +1,3 @@
+Public Class frmPDF
+
+End Class
