@@ -1560,6 +1560,8 @@ Public Class ClasseNFEImp
         byZipBase64 = Replace(byZipBase64, vbNewLine, "")
         byZipBase64 = Replace(byZipBase64, vbCr, "")
         byZipBase64 = Replace(byZipBase64, vbLf, "")
+        ' Replace gives Nothing for blank text, which is returned as "" (a blank protocol).
+        If byZipBase64 = "" Then Return ""
 
         ' Base64 text never contains "<" or ">", so text that starts with "<" and ends with ">"
         ' after trimming is taken as XML and returned as it is.

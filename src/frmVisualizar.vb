@@ -87,7 +87,7 @@ Public Class frmVisualizar
         If intPos = 0 Then intPos = InStr(1, txtErro1.Text, "line:", CompareMethod.Text)
 
         If intPos > 0 Then
-            strLinha = SoNumeros(Mid(txtErro1.Text, intPos, intPos + 6))
+            strLinha = SoNumeros(Mid(txtErro1.Text, intPos, 12))
             If IsNumeric(strLinha) Then
                 strLinha = CLng(strLinha) - 1
                 List.SelectedIndex = strLinha
@@ -109,7 +109,7 @@ Public Class frmVisualizar
         If intPos = 0 Then intPos = InStr(1, txtErro1.Text, "line:", CompareMethod.Text)
 
         If intPos > 0 Then
-            strLinha = SoNumeros(Mid(txtErro1.Text, intPos, intPos + 6))
+            strLinha = SoNumeros(Mid(txtErro1.Text, intPos, 12))
             If IsNumeric(strLinha) Then
                 strLinha = CLng(strLinha) - 1
                 List.SelectedIndex = strLinha

@@ -67,14 +67,17 @@ Module Ajuda
     ''' so modal forms and message boxes return.
     ''' </summary>
     Public Sub FechandoJanelas(Acao As Action, Optional Ver As Action(Of Form) = Nothing)
+        Dim Abertas As Form() = Application.OpenForms.Cast(Of Form)().ToArray()
         Dim Relogio As New Timer
         Relogio.Interval = 300
         AddHandler Relogio.Tick,
             Sub()
-                For Each F As Form In Application.OpenForms.Cast(Of Form)().ToArray()
+                Relogio.Stop()
+                For Each F As Form In Application.OpenForms.Cast(Of Form)().Except(Abertas).ToArray()
                     If Not (Ver Is Nothing) Then Ver(F)
                     F.Close()
                 Next
+                Relogio.Start()
             End Sub
         Relogio.Start()
         Try
