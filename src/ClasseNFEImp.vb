@@ -682,6 +682,7 @@ Public Class ClasseNFEImp
                     ' was filled through the same code page.
                     ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
                     IO.File.WriteAllBytes(byCaminhoNomeArquivo, ByteStream)
+                    IO.File.WriteAllBytes(NovoArquivo, ByteStream)
                 Catch ex As Exception
                     MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & byCaminhoNomeArquivo, MsgBoxStyle.Critical, "Mensagem")
                     Exit Function
@@ -860,8 +861,8 @@ Public Class ClasseNFEImp
                         frmPDF.Show()
                     Else
                         frmPDF.ShowDialog()
+                        frmPDF.Dispose()
                     End If
-                    frmPDF.Dispose()
                 End If
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Erro")
@@ -939,6 +940,7 @@ Public Class ClasseNFEImp
                     Dim ByteStream() As Byte
                     ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
                     IO.File.WriteAllBytes(byCaminhoNomeArquivo, ByteStream)
+                    IO.File.WriteAllBytes(NovoArquivo, ByteStream)
                 Catch ex As Exception
                     MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & byCaminhoNomeArquivo, MsgBoxStyle.Critical, "Mensagem")
                     Exit Function
@@ -1274,7 +1276,8 @@ Public Class ClasseNFEImp
 
     ''' <summary>
     ''' Copies the PDF at byOrigemCaminhoNomeArquivo to the destination, replacing it. When the
-    ''' source file is missing, the stored PDF for byControle is written to the source path instead.
+    ''' source file is missing, the stored PDF for byControle is written to the source path and to
+    ''' the destination.
     ''' </summary>
     Public Function DOCEPDFSave(byControle As Double, byOrigemCaminhoNomeArquivo As String, byDestinoCaminhoNomeArquivo As String, byConexao As String, byCaminho As String) As Boolean Implements NFEImp.DOCEPDFSave
         Dim Cmdr As New CentralCompumate.Net.Commander
@@ -1312,6 +1315,7 @@ Public Class ClasseNFEImp
                     Dim ByteStream() As Byte
                     ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
                     IO.File.WriteAllBytes(byOrigemCaminhoNomeArquivo, ByteStream)
+                    IO.File.WriteAllBytes(byDestinoCaminhoNomeArquivo, ByteStream)
                 Catch ex As Exception
                     MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & byOrigemCaminhoNomeArquivo & vbNewLine & ex.Message, MsgBoxStyle.Critical, "Mensagem")
                     Exit Function

@@ -9,8 +9,11 @@ Imports MySqlConnector
 Module Ajuda
     Public Const Conexao As String = "Server=127.0.0.1;Database=crp0001;uid=root;pwd=nfeimp"
 
+    ''' <summary>
+    ''' A new folder, written with backslashes as callers write them.
+    ''' </summary>
     Public Function NovaPasta() As String
-        NovaPasta = Path.Combine(Path.GetTempPath(), "nfeimp-testes", Guid.NewGuid().ToString("N")) & "/"
+        NovaPasta = Path.GetTempPath() & "nfeimp-testes\" & Guid.NewGuid().ToString("N") & "\"
         Directory.CreateDirectory(NovaPasta)
     End Function
 
