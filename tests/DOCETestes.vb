@@ -59,6 +59,18 @@ Public Class DOCETestes
     End Sub
 
     <Fact>
+    Public Sub ImprimePDFDoDiscoPeloDialogo()
+        Dim Arquivo As String = NoDisco("a.pdf", 210), Impressora As String = ""
+        Dim Botao As String = "Cancel"
+        Dim Clica As Action(Of Form) = Sub(F) F.Controls.OfType(Of Button).First(Function(B) B.Text = Botao).PerformClick()
+        FechandoJanelas(Sub() Assert.False(NFE.DOCEPDFPrint(Arquivo, 0, Conexao, Pasta, Impressora)), Clica)
+        Botao = "OK"
+        Assert.Equal({1}, Imprime(1, Sub() FechandoJanelas(Sub() Assert.True(NFE.DOCEPDFPrint(Arquivo, 0, Conexao, Pasta, Impressora)), Clica)))
+        Assert.Equal("PDF", Impressora)
+        Assert.Equal(Visualizacao & "a.pdf", Arquivo)
+    End Sub
+
+    <Fact>
     Public Sub ImprimePDFsJuntos()
         Guarda(91005, 300)
         Dim Impressora As String = "PDF"
