@@ -40,7 +40,7 @@ Public Class RawPrinterHelper
         Dim di As New DOCINFOW
         di.pDocName = IO.Path.GetFileName(szFileName)
         di.pDataType = "RAW"
-        If OpenPrinter(szPrinterName.Normalize(), hPrinter, IntPtr.Zero) Then
+        If OpenPrinter(szPrinterName, hPrinter, IntPtr.Zero) Then
             If StartDocPrinter(hPrinter, 1, di) Then
                 If StartPagePrinter(hPrinter) Then
                     Ok = WritePrinter(hPrinter, Bytes, Bytes.Length, Escritos) And Escritos = Bytes.Length
