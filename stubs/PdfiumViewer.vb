@@ -79,11 +79,10 @@ Namespace PdfiumViewer
         ''' Renders one page at DPI dots per inch onto a white bitmap.
         ''' </summary>
         Friend Function Renderiza(Indice As Integer, DPI As Single) As Bitmap
-            Dim T As SizeF = Tamanho(Indice)
-            Dim Imagem As New Bitmap(Math.Max(1, CInt(T.Width * DPI / 72)), Math.Max(1, CInt(T.Height * DPI / 72)), PixelFormat.Format32bppArgb)
+            Dim Pagina As IntPtr = FPDF_LoadPage(Documento, Indice)
+            Dim Imagem As New Bitmap(Math.Max(1, CInt(FPDF_GetPageWidth(Pagina) * DPI / 72)), Math.Max(1, CInt(FPDF_GetPageHeight(Pagina) * DPI / 72)), PixelFormat.Format32bppArgb)
             Dim Dados As BitmapData = Imagem.LockBits(New Rectangle(0, 0, Imagem.Width, Imagem.Height), ImageLockMode.ReadWrite, PixelFormat.Format32bppArgb)
             Dim Alvo As IntPtr = FPDFBitmap_CreateEx(Imagem.Width, Imagem.Height, 4, Dados.Scan0, Dados.Stride)
-            Dim Pagina As IntPtr = FPDF_LoadPage(Documento, Indice)
             FPDFBitmap_FillRect(Alvo, 0, 0, Imagem.Width, Imagem.Height, New UIntPtr(&HFFFFFFFFUI))
             ' 1 draws annotations and &H800 renders for printing.
             FPDF_RenderPageBitmap(Alvo, Pagina, 0, 0, Imagem.Width, Imagem.Height, 0, &H801)
