@@ -36,7 +36,8 @@ Module Ajuda
     End Function
 
     ''' <summary>
-    ''' A PDF with one blank page of each width, all in ASCII, so it survives a text column.
+    ''' A PDF with one blank page of each width, its second line of bytes above 127 as PDF writers
+    ''' put it, in the one byte a character of the callers' Windows-1252.
     ''' </summary>
     Public Function PdfLarguras(ParamArray Larguras() As Integer) As Byte()
         Dim Objetos As New List(Of String)
@@ -45,7 +46,7 @@ Module Ajuda
         For Each L As Integer In Larguras
             Objetos.Add("<</Type/Page/Parent 2 0 R/MediaBox[0 0 " & L & " 400]>>")
         Next
-        Dim Texto As New Text.StringBuilder("%PDF-1.4" & vbLf), Posicoes As New List(Of Integer)
+        Dim Texto As New Text.StringBuilder("%PDF-1.4" & vbLf & "%âãÏÓ" & vbLf), Posicoes As New List(Of Integer)
         For I As Integer = 0 To Objetos.Count - 1
             Posicoes.Add(Texto.Length)
             Texto.Append((I + 1) & " 0 obj" & Objetos(I) & "endobj" & vbLf)
@@ -56,7 +57,7 @@ Module Ajuda
             Texto.Append(P.ToString("0000000000") & " 00000 n " & vbLf)
         Next
         Texto.Append("trailer<</Size " & (Objetos.Count + 1) & "/Root 1 0 R>>" & vbLf & "startxref" & vbLf & Xref & vbLf & "%%EOF" & vbLf)
-        Return Text.Encoding.ASCII.GetBytes(Texto.ToString())
+        Return Text.Encoding.GetEncoding(1252).GetBytes(Texto.ToString())
     End Function
 
     Public Function Larguras(Arquivo As String) As Integer()

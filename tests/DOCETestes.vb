@@ -5,9 +5,13 @@ Public Class DOCETestes
     Private Pasta As String = NovaPasta()
     Private Visualizacao As String = Path.Combine(Path.GetTempPath(), "Compumate") & "\Visualizacao\"
 
-    Private Sub Guarda(Controle As Long, ParamArray Larguras() As Integer)
-        SQL("INSERT INTO DOCE.PDF (ControleOrigem, Arquivo) VALUES (@p0, @p1)", Controle, Text.Encoding.ASCII.GetString(PdfLarguras(Larguras)))
-    End Sub
+    ''' <summary>
+    ''' Stores a PDF as the callers' data holds it: its text in the machine's ANSI code page.
+    ''' </summary>
+    Private Function Guarda(Controle As Long, ParamArray Larguras() As Integer) As Byte()
+        Guarda = PdfLarguras(Larguras)
+        SQL("INSERT INTO DOCE.PDF (ControleOrigem, Arquivo) VALUES (@p0, @p1)", Controle, Text.Encoding.Default.GetString(Guarda))
+    End Function
 
     Private Function NoDisco(Nome As String, ParamArray Larguras() As Integer) As String
         File.WriteAllBytes(Pasta & Nome, PdfLarguras(Larguras))
@@ -21,9 +25,10 @@ Public Class DOCETestes
 
     <Fact>
     Public Sub MostraPDFGuardado()
-        Guarda(91001, 220)
+        Dim Guardado As Byte() = Guarda(91001, 220)
         Dim Arquivo As String = Pasta & "nota.pdf"
         Assert.True(NFE.DOCEPDFShow(Arquivo, 91001, Conexao, Pasta, False, False, "DOCE 1"))
+        Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "nota.pdf"))
         Assert.Equal(Visualizacao & "nota.pdf", Arquivo)
         Dim F As Form = Janela("DOCE 1")
         Assert.Equal(1, PDFTestes.Paginas(F))
@@ -32,9 +37,10 @@ Public Class DOCETestes
 
     <Fact>
     Public Sub MostraPDFsJuntos()
-        Guarda(91002, 300)
+        Dim Guardado As Byte() = Guarda(91002, 300)
         Dim Arquivos As String = NoDisco("a.pdf", 200) & "," & Pasta & "b.pdf"
         Assert.True(NFE.DOCEPDFMergedShow(Arquivos, "0,91002", Conexao, Pasta, False, False, "DOCE 2"))
+        Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "b.pdf"))
         Dim F As Form = Janela("DOCE 2")
         Assert.Equal(2, PDFTestes.Paginas(F))
         F.Close()
@@ -53,9 +59,10 @@ Public Class DOCETestes
 
     <Fact>
     Public Sub ImprimePDFGuardadoDireto()
-        Guarda(91004, 220, 230)
+        Dim Guardado As Byte() = Guarda(91004, 220, 230)
         Dim Impressora As String = "PDF"
         Assert.Equal({2}, Imprime(1, Sub() Assert.True(NFE.DOCEPDFPrint(Pasta & "n.pdf", 91004, Conexao, Pasta, Impressora, 1, True))))
+        Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "n.pdf"))
     End Sub
 
     <Fact>
@@ -72,23 +79,26 @@ Public Class DOCETestes
 
     <Fact>
     Public Sub ImprimePDFsJuntos()
-        Guarda(91005, 300)
+        Dim Guardado As Byte() = Guarda(91005, 300)
         Dim Impressora As String = "PDF"
         Assert.Equal({3}, Imprime(1, Sub() Assert.True(NFE.DOCEPDFMergedPrint(NoDisco("a.pdf", 200, 210) & "," & Pasta & "b.pdf", "0,91005", Conexao, Pasta, Impressora, 1, True))))
+        Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "b.pdf"))
     End Sub
 
     <Fact>
     Public Sub SalvaPDFsJuntos()
-        Guarda(91006, 300)
+        Dim Guardado As Byte() = Guarda(91006, 300)
         Dim Destino As String = Pasta & "junto.pdf"
         Assert.True(NFE.DOCEPDFMergedSave(Pasta & "b.pdf," & NoDisco("a.pdf", 200), "91006,0", Conexao, Pasta, Destino))
+        Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "b.pdf"))
         Assert.Equal({300, 200}, Larguras(Destino))
     End Sub
 
     <Fact>
     Public Sub SalvaPDFGuardado()
-        Guarda(91007, 240)
+        Dim Guardado As Byte() = Guarda(91007, 240)
         Assert.True(NFE.DOCEPDFSave(91007, Pasta & "origem.pdf", Pasta & "destino.pdf", Conexao, Pasta))
+        Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "origem.pdf"))
         Assert.Equal({240}, Larguras(Pasta & "destino.pdf"))
     End Sub
 End Class
