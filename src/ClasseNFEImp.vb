@@ -34,12 +34,12 @@ Public Class ClasseNFEImp
     ''' </summary>
     Private Declare Function ShellExecute _
     Lib "shell32.dll" Alias "ShellExecuteA" ( _
-    ByVal hwnd As Long, _
+    ByVal hwnd As IntPtr, _
     ByVal lpOperation As String, _
     ByVal lpFile As String, _
     ByVal lpParameters As String, _
     ByVal lpDirectory As String, _
-    ByVal nShowCmd As Long) As Long
+    ByVal nShowCmd As Integer) As IntPtr
 
     ''' <summary>
     ''' Shows a preview PDF of a goods invoice for a movement that has no note yet. It inserts a
@@ -76,6 +76,7 @@ Public Class ClasseNFEImp
                 Exit Function
             End If
         Else
+            Conn.Close()
             Exit Function
         End If
 
@@ -107,6 +108,7 @@ Public Class ClasseNFEImp
         SQLFilial = SQLFilial & " where filial.codigo = " & RcrdNota("Filial")
         RcrdFilial.Open(SQLFilial, Conn, )
         If RcrdFilial.EOF() Then
+            Conn.Close()
             Exit Function
         End If
         ' Copies the default entry "NotaSaidaIgnorarComplItemNaNota", or 0 when it is null, into
@@ -684,13 +686,16 @@ Public Class ClasseNFEImp
                     IO.File.WriteAllBytes(byCaminhoNomeArquivo, ByteStream)
                     IO.File.WriteAllBytes(NovoArquivo, ByteStream)
                 Catch ex As Exception
+                    Conn.Close()
                     MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & byCaminhoNomeArquivo, MsgBoxStyle.Critical, "Mensagem")
                     Exit Function
                 End Try
             Else
+                Conn.Close()
                 MsgBox("Arquivo não econtrado na base DOCE!" & vbNewLine & "ControleOrigem=" & byControle, MsgBoxStyle.Critical, "Mensagem")
                 Exit Function
             End If
+            Conn.Close()
         Else
             Try
                 IO.File.Copy(byCaminhoNomeArquivo, NovoArquivo, True)
@@ -1121,7 +1126,7 @@ Public Class ClasseNFEImp
             B(I) = Pasta & Part(UBound(Part))
         Next
 
-        CreateMergedPDF(NovoArquivo, Replace(byCaminhoNomeArquivos, ",", vbNewLine))
+        If Not (CreateMergedPDF(NovoArquivo, Replace(byCaminhoNomeArquivos, ",", vbNewLine))) Then Exit Function
 
         If Cmdr.ValNull(GetSetting("Compumate", "DOCE", "AbrirComAplicativoPDFPadrao", "0"), "**") = 1 Then
             Try
@@ -1269,7 +1274,7 @@ Public Class ClasseNFEImp
             End If
         Next
 
-        CreateMergedPDF(byDestinoCaminhoNomeArquivo, Replace(byCaminhoNomeArquivos, ",", vbNewLine))
+        If Not (CreateMergedPDF(byDestinoCaminhoNomeArquivo, Replace(byCaminhoNomeArquivos, ",", vbNewLine))) Then Exit Function
 
         DOCEPDFMergedSave = True
     End Function
@@ -1421,6 +1426,7 @@ Public Class ClasseNFEImp
                 End If
             Catch ex As Exception
                 MsgBox("Erro ao criar pasta " & Pasta & vbNewLine & ex.Message, MsgBoxStyle.Critical, "Mensagem")
+                Conn.Close()
                 Return False
             End Try
 
@@ -1483,13 +1489,17 @@ Public Class ClasseNFEImp
             Else
                 byVisualizar = False
             End If
-            CreateMergedPDF(byCaminhoNomeArquivo, I)
+            If Not (CreateMergedPDF(byCaminhoNomeArquivo, I)) Then
+                Conn.Close()
+                Return False
+            End If
 
             If byVisualizar Then
                 PDF.VisualizarPDF(byCaminhoNomeArquivo, True, True, "Visualização", byImpressora)
             End If
         End If
 
+        Conn.Close()
         Return True
     End Function
 
@@ -1574,10 +1584,15 @@ Public Class ClasseNFEImp
         Else
             Using Arquivo As Object = New IO.MemoryStream(Convert.FromBase64String(byZipBase64))
                 Using Arquivo2 As Object = New IO.Compression.GZipStream(Arquivo, IO.Compression.CompressionMode.Decompress)
-                    ' The buffer has 5,120,001 bytes and one Read call fills at most 5,120,000.
-                    ' The unused zero bytes left at the end are cut by TrimEnd(vbNullChar).
-                    Dim Base64(5120000) As Byte
-                    Arquivo2.Read(Base64, 0, 5120000)
+                    ' The buffer has 5,120,001 bytes and the Read calls fill at most 5,120,000;
+                    ' each call may return fewer bytes than asked, so reading goes on until the
+                    ' stream ends. The unused zero bytes left at the end are cut by
+                    ' TrimEnd(vbNullChar).
+                    Dim Base64(5120000) As Byte, Lidos As Integer = 0, N As Integer
+                    Do
+                        N = Arquivo2.Read(Base64, Lidos, 5120000 - Lidos)
+                        Lidos = Lidos + N
+                    Loop While N > 0 And Lidos < 5120000
                     ' ASCIIEncoding.UTF8 is the shared UTF-8 encoding reached through a derived
                     ' class, so the bytes are decoded as UTF-8, not ASCII.
                     Return System.Text.ASCIIEncoding.UTF8.GetString(Base64).TrimEnd(vbNullChar)
@@ -1638,6 +1653,7 @@ Public Class ClasseNFEImp
         ' The cancellation file is byCaminho & Chave & "-Canc.XML", so byCaminho must end with a
         ' backslash. Example: "C:\XML\" and Chave "ABC" give "C:\XML\ABC-Canc.XML".
         myNFeNacional.SalvarXMLDistribuicaoCancelamento("", Rcrd.Fields("retCancNFe"), Rcrd.Fields("Chave"), byCaminho & Rcrd.Fields("Chave") & "-Canc.XML", Rcrd.Fields("Versao"))
+        Conn.Close()
 
     End Sub
 

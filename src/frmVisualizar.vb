@@ -25,11 +25,10 @@ Public Class frmVisualizar
         ' the numbered list and the browser.
         docXML.Save(My.Application.Info.DirectoryPath & "\nfe.xml")
         intContador = 0
-        ' The last pass reads Nothing and still adds it, so the list ends with one numbered empty
-        ' item past the file's last line.
         Using objArq As StreamReader = New StreamReader(My.Application.Info.DirectoryPath & "\nfe.xml")
             Do
                 strLinha = objArq.ReadLine
+                If strLinha Is Nothing Then Exit Do
                 intContador = intContador + 1
                 List.Items.Add(Format(intContador, "000") & "   " & strLinha)
             Loop Until strLinha Is Nothing

@@ -83,6 +83,8 @@ Public Class DOCETestes
         Dim Impressora As String = "PDF"
         Assert.Equal({3}, Imprime(1, Sub() Assert.True(NFE.DOCEPDFMergedPrint(NoDisco("a.pdf", 200, 210) & "," & Pasta & "b.pdf", "0,91005", Conexao, Pasta, Impressora, 1, True))))
         Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "b.pdf"))
+        File.WriteAllText(Pasta & "ruim.pdf", "x")
+        FechandoJanelas(Sub() Assert.False(NFE.DOCEPDFMergedPrint(Pasta & "a.pdf," & Pasta & "ruim.pdf", "0,0", Conexao, Pasta, Impressora, 1, True)))
     End Sub
 
     <Fact>
@@ -92,6 +94,8 @@ Public Class DOCETestes
         Assert.True(NFE.DOCEPDFMergedSave(Pasta & "b.pdf," & NoDisco("a.pdf", 200), "91006,0", Conexao, Pasta, Destino))
         Assert.Equal(Guardado, File.ReadAllBytes(Pasta & "b.pdf"))
         Assert.Equal({300, 200}, Larguras(Destino))
+        File.WriteAllText(Pasta & "ruim.pdf", "x")
+        FechandoJanelas(Sub() Assert.False(NFE.DOCEPDFMergedSave(Pasta & "a.pdf," & Pasta & "ruim.pdf", "0,0", Conexao, Pasta, Destino)))
     End Sub
 
     <Fact>
