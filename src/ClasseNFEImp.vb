@@ -1582,20 +1582,18 @@ Public Class ClasseNFEImp
         If Left(byZipBase64, 1) = "<" And Right(byZipBase64, 1) = ">" Then
             Return byZipBase64
         Else
-            Using Arquivo As Object = New IO.MemoryStream(Convert.FromBase64String(byZipBase64))
-                Using Arquivo2 As Object = New IO.Compression.GZipStream(Arquivo, IO.Compression.CompressionMode.Decompress)
+            Using Memoria As New IO.MemoryStream(Convert.FromBase64String(byZipBase64))
+                Using Descompactador As New IO.Compression.GZipStream(Memoria, IO.Compression.CompressionMode.Decompress)
                     ' The buffer has 5,120,001 bytes and the Read calls fill at most 5,120,000;
                     ' each call may return fewer bytes than asked, so reading goes on until the
                     ' stream ends. The unused zero bytes left at the end are cut by
                     ' TrimEnd(vbNullChar).
-                    Dim Base64(5120000) As Byte, Lidos As Integer = 0, N As Integer
+                    Dim Dados(5120000) As Byte, Lidos As Integer = 0, N As Integer
                     Do
-                        N = Arquivo2.Read(Base64, Lidos, 5120000 - Lidos)
+                        N = Descompactador.Read(Dados, Lidos, 5120000 - Lidos)
                         Lidos = Lidos + N
                     Loop While N > 0 And Lidos < 5120000
-                    ' ASCIIEncoding.UTF8 is the shared UTF-8 encoding reached through a derived
-                    ' class, so the bytes are decoded as UTF-8, not ASCII.
-                    Return System.Text.ASCIIEncoding.UTF8.GetString(Base64).TrimEnd(vbNullChar)
+                    Return System.Text.Encoding.UTF8.GetString(Dados).TrimEnd(vbNullChar)
                 End Using
             End Using
         End If
@@ -1607,8 +1605,8 @@ Public Class ClasseNFEImp
     ''' gzip-compressed and is returned as Base64.
     ''' </summary>
     Public Function ZIPCompactaXMLRetornandoBase64(ByVal byXml As String) As String
-        Dim Byte2 As Byte()
-        Byte2 = System.Text.ASCIIEncoding.UTF8.GetBytes(byXml)
+        Dim Dados As Byte()
+        Dados = System.Text.Encoding.UTF8.GetBytes(byXml)
 
 
         Using Memoria As New IO.MemoryStream
@@ -1617,7 +1615,7 @@ Public Class ClasseNFEImp
             ' block and the gzip footer; reading any earlier gives incomplete data.
             Using Compactador As New IO.Compression.GZipStream(Memoria, IO.Compression.CompressionMode.Compress, True)
 
-                Compactador.Write(Byte2, 0, Byte2.Length)
+                Compactador.Write(Dados, 0, Dados.Length)
             End Using
             ZIPCompactaXMLRetornandoBase64 = Convert.ToBase64String(Memoria.ToArray)
         End Using
