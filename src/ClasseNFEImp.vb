@@ -979,13 +979,13 @@ Public Class ClasseNFEImp
                 Exit Function
             End Try
         Else
-            Dim frmPDF As PdfiumViewer.PdfDocument
-            frmPDF = PdfiumViewer.PdfDocument.Load(NovoArquivo)
+            Dim PDF As PdfiumViewer.PdfDocument
+            PDF = PdfiumViewer.PdfDocument.Load(NovoArquivo)
             Try
 
                 Dim printdoc
-                printdoc = frmPDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.CutMargin)
-                If Cmdr.ValNull(GetSetting("Compumate", "DOCE", "ReduzirPaginaMuitoGrande", "0"), "**") = 1 Then printdoc = frmPDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.ShrinkToMargin)
+                printdoc = PDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.CutMargin)
+                If Cmdr.ValNull(GetSetting("Compumate", "DOCE", "ReduzirPaginaMuitoGrande", "0"), "**") = 1 Then printdoc = PDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.ShrinkToMargin)
                 printdoc.DocumentName = "Documento Eletrônico Orbisoft"
                 If byImprimirDireto Then
                     If byImpressora <> "" Then
@@ -1004,17 +1004,17 @@ Public Class ClasseNFEImp
                         printdoc.PrinterSettings.PrinterName = byImpressora
                         printdoc.PrinterSettings.Copies = printDialog.PrinterSettings.Copies
                     Else
-                        frmPDF.Dispose()
+                        PDF.Dispose()
                         Exit Function
                     End If
                 End If
 
                 printdoc.Print()
 
-                frmPDF.Dispose()
+                PDF.Dispose()
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Erro")
-                frmPDF.Dispose()
+                PDF.Dispose()
                 Exit Function
             End Try
         End If
@@ -1145,14 +1145,14 @@ Public Class ClasseNFEImp
                 Exit Function
             End Try
         Else
-            Dim frmPDF As PdfiumViewer.PdfDocument
-            frmPDF = PdfiumViewer.PdfDocument.Load(NovoArquivo)
+            Dim PDF As PdfiumViewer.PdfDocument
+            PDF = PdfiumViewer.PdfDocument.Load(NovoArquivo)
 
             Try
 
                 Dim printdoc
-                printdoc = frmPDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.CutMargin)
-                If Cmdr.ValNull(GetSetting("Compumate", "DOCE", "ReduzirPaginaMuitoGrande", "0"), "**") = 1 Then printdoc = frmPDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.ShrinkToMargin)
+                printdoc = PDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.CutMargin)
+                If Cmdr.ValNull(GetSetting("Compumate", "DOCE", "ReduzirPaginaMuitoGrande", "0"), "**") = 1 Then printdoc = PDF.CreatePrintDocument(PdfiumViewer.PdfPrintMode.ShrinkToMargin)
                 printdoc.DocumentName = "Documento Eletrônico Orbisoft"
                 If byImprimirDireto Then
                     If byImpressora <> "" Then printdoc.PrinterSettings.PrinterName = byImpressora
@@ -1167,16 +1167,16 @@ Public Class ClasseNFEImp
                         printdoc.PrinterSettings.PrinterName = byImpressora
                         printdoc.PrinterSettings.Copies = printDialog.PrinterSettings.Copies
                     Else
-                        frmPDF.Dispose()
+                        PDF.Dispose()
                         Exit Function
                     End If
                 End If
 
                 printdoc.Print()
-                frmPDF.Dispose()
+                PDF.Dispose()
             Catch ex As Exception
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Erro")
-                frmPDF.Dispose()
+                PDF.Dispose()
                 Exit Function
             End Try
         End If
