@@ -1029,10 +1029,8 @@ Public Class ClasseNFEImp
         Dim R As New CentralCompumate.Net.Recordset
         Dim E As String = "", Pasta As String = Cmdr.Path, NovoArquivo As String
         Dim Part As String(), I As Long, P As Integer
-        ' Here A holds the controles and B the files, the reverse of DOCEPDFMergedShow and
-        ' DOCEPDFMergedSave.
-        Dim A As String() = Split(byControles, ",")
-        Dim B As String() = Split(byCaminhoNomeArquivos, ",")
+        Dim A As String() = Split(byCaminhoNomeArquivos, ",")
+        Dim B As String() = Split(byControles, ",")
         DOCEPDFMergedPrint = False
 
         If byCopies <= 0 Then byCopies = 1
@@ -1052,10 +1050,10 @@ Public Class ClasseNFEImp
             End Try
         End If
 
-        For I = 0 To UBound(B)
-            Part = Split(B(I), "\")
+        For I = 0 To UBound(A)
+            Part = Split(A(I), "\")
 
-            If Not (IO.File.Exists(B(I))) Then
+            If Not (IO.File.Exists(A(I))) Then
                 Conn.ConnectionString = byConexao
                 Cmdr.Caminho = byCaminho
                 Cmdr.Servidor = Conn.Server
@@ -1066,64 +1064,64 @@ Public Class ClasseNFEImp
                     Exit Function
                 End If
 
-                If InStr(1, B(I), "GNRE") = 0 Then
-                    R.Open("SELECT Arquivo FROM DOCE..PDF WHERE ControleOrigem = " & Val(A(I)), Conn, )
+                If InStr(1, A(I), "GNRE") = 0 Then
+                    R.Open("SELECT Arquivo FROM DOCE..PDF WHERE ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
                             Dim ByteStream() As Byte, NomeArquivo As String = ""
                             P = 1
-                            Do While InStr(P, B(I), "\") > 0
-                                P = InStr(P, B(I), "\") + 1
+                            Do While InStr(P, A(I), "\") > 0
+                                P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(B(I), 1, P - 1)
+                            NomeArquivo = Mid(A(I), 1, P - 1)
                             If Not (IO.Directory.Exists(NomeArquivo)) Then
                                 IO.Directory.CreateDirectory(NomeArquivo)
                             End If
                             ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
-                            IO.File.WriteAllBytes(B(I), ByteStream)
+                            IO.File.WriteAllBytes(A(I), ByteStream)
                         Catch ex As Exception
-                            MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & B(I), MsgBoxStyle.Critical, "Mensagem")
+                            MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & A(I), MsgBoxStyle.Critical, "Mensagem")
                             Exit Function
                         End Try
                     Else
-                        MsgBox("Arquivo não econtrado na base DOCE!" & vbNewLine & "ControleOrigem=" & A(I), MsgBoxStyle.Critical, "Mensagem")
+                        MsgBox("Arquivo não econtrado na base DOCE!" & vbNewLine & "ControleOrigem=" & B(I), MsgBoxStyle.Critical, "Mensagem")
                         Exit Function
                     End If
                 Else
-                    R.Open("SELECT GuiaBase64 FROM DOCE..GNRE WHERE Situacao = 9 And ControleOrigem = " & Val(A(I)), Conn, )
+                    R.Open("SELECT GuiaBase64 FROM DOCE..GNRE WHERE Situacao = 9 And ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
                             Dim NomeArquivo As String = ""
                             P = 1
-                            Do While InStr(P, B(I), "\") > 0
-                                P = InStr(P, B(I), "\") + 1
+                            Do While InStr(P, A(I), "\") > 0
+                                P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(B(I), 1, P - 1)
+                            NomeArquivo = Mid(A(I), 1, P - 1)
                             If Not (IO.Directory.Exists(NomeArquivo)) Then
                                 IO.Directory.CreateDirectory(NomeArquivo)
                             End If
                             Dim ByteStream() As Byte
                             ByteStream = Convert.FromBase64String(R.Fields("GuiaBase64"))
-                            IO.File.WriteAllBytes(B(I), ByteStream)
+                            IO.File.WriteAllBytes(A(I), ByteStream)
                         Catch ex As Exception
-                            MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & B(I), MsgBoxStyle.Critical, "Mensagem")
+                            MsgBox("Não foi possível salvar o arquivo!" & vbNewLine & A(I), MsgBoxStyle.Critical, "Mensagem")
                             Exit Function
                         End Try
                     Else
-                        MsgBox("Arquivo não econtrado na tabela GNRE!" & vbNewLine & "ControleOrigem=" & A(I), MsgBoxStyle.Critical, "Mensagem")
+                        MsgBox("Arquivo não econtrado na tabela GNRE!" & vbNewLine & "ControleOrigem=" & B(I), MsgBoxStyle.Critical, "Mensagem")
                         Exit Function
                     End If
                 End If
             Else
                 Try
-                    IO.File.Copy(B(I), Pasta & Part(UBound(Part)), True)
+                    IO.File.Copy(A(I), Pasta & Part(UBound(Part)), True)
                 Catch ex As Exception
-                    MsgBox("Não foi possível copiar o arquivo [" & B(I) & "] para [" & Pasta & Part(UBound(Part)) & "]." & vbNewLine & ex.Message, MsgBoxStyle.Critical, "Mensagem")
+                    MsgBox("Não foi possível copiar o arquivo [" & A(I) & "] para [" & Pasta & Part(UBound(Part)) & "]." & vbNewLine & ex.Message, MsgBoxStyle.Critical, "Mensagem")
                     Exit Function
                 End Try
             End If
 
-            B(I) = Pasta & Part(UBound(Part))
+            A(I) = Pasta & Part(UBound(Part))
         Next
 
         If Not (CreateMergedPDF(NovoArquivo, Replace(byCaminhoNomeArquivos, ",", vbNewLine))) Then Exit Function
