@@ -787,7 +787,7 @@ Public Class ClasseNFEImp
                     R.Open("SELECT Arquivo FROM DOCE..PDF WHERE ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
-                            Dim ByteStream() As Byte, NomeArquivo As String = ""
+                            Dim ByteStream() As Byte, PastaArquivo As String = ""
                             P = 1
                             ' Finds the position just after the last backslash. Example:
                             ' "C:\A\B\x.pdf" ends with P = 8, and Mid gives "C:\A\B\". A path
@@ -796,9 +796,9 @@ Public Class ClasseNFEImp
                             Do While InStr(P, A(I), "\") > 0
                                 P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(A(I), 1, P - 1)
-                            If Not (IO.Directory.Exists(NomeArquivo)) Then
-                                IO.Directory.CreateDirectory(NomeArquivo)
+                            PastaArquivo = Mid(A(I), 1, P - 1)
+                            If Not (IO.Directory.Exists(PastaArquivo)) Then
+                                IO.Directory.CreateDirectory(PastaArquivo)
                             End If
                             ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
                             IO.File.WriteAllBytes(A(I), ByteStream)
@@ -814,15 +814,15 @@ Public Class ClasseNFEImp
                     R.Open("SELECT GuiaBase64 FROM DOCE..GNRE WHERE Situacao = 9 And ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
-                            Dim NomeArquivo As String = ""
+                            Dim PastaArquivo As String = ""
                             Dim ByteStream() As Byte
                             P = 1
                             Do While InStr(P, A(I), "\") > 0
                                 P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(A(I), 1, P - 1)
-                            If Not (IO.Directory.Exists(NomeArquivo)) Then
-                                IO.Directory.CreateDirectory(NomeArquivo)
+                            PastaArquivo = Mid(A(I), 1, P - 1)
+                            If Not (IO.Directory.Exists(PastaArquivo)) Then
+                                IO.Directory.CreateDirectory(PastaArquivo)
                             End If
                             ByteStream = Convert.FromBase64String(R.Fields("GuiaBase64"))
                             IO.File.WriteAllBytes(A(I), ByteStream)
@@ -1068,14 +1068,14 @@ Public Class ClasseNFEImp
                     R.Open("SELECT Arquivo FROM DOCE..PDF WHERE ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
-                            Dim ByteStream() As Byte, NomeArquivo As String = ""
+                            Dim ByteStream() As Byte, PastaArquivo As String = ""
                             P = 1
                             Do While InStr(P, A(I), "\") > 0
                                 P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(A(I), 1, P - 1)
-                            If Not (IO.Directory.Exists(NomeArquivo)) Then
-                                IO.Directory.CreateDirectory(NomeArquivo)
+                            PastaArquivo = Mid(A(I), 1, P - 1)
+                            If Not (IO.Directory.Exists(PastaArquivo)) Then
+                                IO.Directory.CreateDirectory(PastaArquivo)
                             End If
                             ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
                             IO.File.WriteAllBytes(A(I), ByteStream)
@@ -1091,14 +1091,14 @@ Public Class ClasseNFEImp
                     R.Open("SELECT GuiaBase64 FROM DOCE..GNRE WHERE Situacao = 9 And ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
-                            Dim NomeArquivo As String = ""
+                            Dim PastaArquivo As String = ""
                             P = 1
                             Do While InStr(P, A(I), "\") > 0
                                 P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(A(I), 1, P - 1)
-                            If Not (IO.Directory.Exists(NomeArquivo)) Then
-                                IO.Directory.CreateDirectory(NomeArquivo)
+                            PastaArquivo = Mid(A(I), 1, P - 1)
+                            If Not (IO.Directory.Exists(PastaArquivo)) Then
+                                IO.Directory.CreateDirectory(PastaArquivo)
                             End If
                             Dim ByteStream() As Byte
                             ByteStream = Convert.FromBase64String(R.Fields("GuiaBase64"))
@@ -1225,14 +1225,14 @@ Public Class ClasseNFEImp
                     R.Open("SELECT Arquivo FROM DOCE..PDF WHERE ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
-                            Dim ByteStream() As Byte, NomeArquivo As String = ""
+                            Dim ByteStream() As Byte, PastaArquivo As String = ""
                             P = 1
                             Do While InStr(P, A(I), "\") > 0
                                 P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(A(I), 1, P - 1)
-                            If Not (IO.Directory.Exists(NomeArquivo)) Then
-                                IO.Directory.CreateDirectory(NomeArquivo)
+                            PastaArquivo = Mid(A(I), 1, P - 1)
+                            If Not (IO.Directory.Exists(PastaArquivo)) Then
+                                IO.Directory.CreateDirectory(PastaArquivo)
                             End If
                             ByteStream = System.Text.Encoding.Default.GetBytes(R.Fields("Arquivo"))
                             IO.File.WriteAllBytes(A(I), ByteStream)
@@ -1248,14 +1248,14 @@ Public Class ClasseNFEImp
                     R.Open("SELECT GuiaBase64 FROM DOCE..GNRE WHERE Situacao = 9 And ControleOrigem = " & Val(B(I)), Conn, )
                     If Not (R.EOF) Then
                         Try
-                            Dim NomeArquivo As String = ""
+                            Dim PastaArquivo As String = ""
                             P = 1
                             Do While InStr(P, A(I), "\") > 0
                                 P = InStr(P, A(I), "\") + 1
                             Loop
-                            NomeArquivo = Mid(A(I), 1, P - 1)
-                            If Not (IO.Directory.Exists(NomeArquivo)) Then
-                                IO.Directory.CreateDirectory(NomeArquivo)
+                            PastaArquivo = Mid(A(I), 1, P - 1)
+                            If Not (IO.Directory.Exists(PastaArquivo)) Then
+                                IO.Directory.CreateDirectory(PastaArquivo)
                             End If
                             Dim ByteStream() As Byte
                             ByteStream = Convert.FromBase64String(R.Fields("GuiaBase64"))
