@@ -558,7 +558,6 @@ Public Class ClasseNFEImp
     Public Sub CarregaXSD(byArquivo As String) Implements NFEImp.CarregaXSD
         ' Replaces the whole DataSet, dropping its data and tables. TB and DR still point at
         ' tables of the old DataSet until CarregaTabela or CarregaTabelaChave runs again.
-        DS = Nothing
         DS = New DataSet
         DS.ReadXmlSchema(byArquivo)
     End Sub
@@ -631,7 +630,6 @@ Public Class ClasseNFEImp
         Dim binWriter As New IO.BinaryWriter(newFile)
         binWriter.Write(pdf, 0, pdf.Length)
         binWriter.Close()
-        binWriter.ToString()
     End Sub
 
     ''' <summary>
@@ -873,21 +871,6 @@ Public Class ClasseNFEImp
                 MsgBox(ex.Message, MsgBoxStyle.Critical, "Erro")
                 Try
                     frmPDF.Dispose()
-                Catch ex2 As Exception
-
-                End Try
-                Try
-                    frmPDF = Nothing
-                Catch ex2 As Exception
-
-                End Try
-                Try
-                    frmPDF.PdfViewer1 = Nothing
-                Catch ex2 As Exception
-
-                End Try
-                Try
-                    frmPDF.PdfViewer1.Document = Nothing
                 Catch ex2 As Exception
 
                 End Try
