@@ -1334,14 +1334,14 @@ Public Class ClasseNFEImp
         ' file is truncated at once, and a failed merge leaves an empty or partial file in its
         ' place.
         Dim newFile As New IO.FileStream(byArquivoDestino, IO.FileMode.Create)
-        Dim sourceDocument As New iTextSharp.text.Document()
+        Dim mergedDocument As New iTextSharp.text.Document()
         ' PdfCopy copies the source pages unchanged, so each page keeps its own size.
-        Dim pdfCopyProvider As New iTextSharp.text.pdf.PdfCopy(sourceDocument, newFile)
+        Dim pdfCopyProvider As New iTextSharp.text.pdf.PdfCopy(mergedDocument, newFile)
         Dim PDFReader As iTextSharp.text.pdf.PdfReader
         Dim I As Long, ErroPDFReader As String = ""
         Try
 
-            sourceDocument.Open()
+            mergedDocument.Open()
             For I = 0 To UBound(Part)
                 ' Remembers the file being read so the error message can name it; it is cleared
                 ' once all files are added.
@@ -1351,14 +1351,14 @@ Public Class ClasseNFEImp
                 PDFReader.Close()
             Next
             ErroPDFReader = ""
-            sourceDocument.Close()
+            mergedDocument.Close()
             pdfCopyProvider.Close()
             newFile.Close()
             result = True
         Catch ex As Exception
             MsgBox("Erro ao abrir arquivo [" & ErroPDFReader & "]" & vbNewLine & ex.Message, MsgBoxStyle.Critical, "Mensagem")
             Try
-                sourceDocument.Close()
+                mergedDocument.Close()
             Catch ex2 As Exception
 
             End Try
