@@ -50,7 +50,7 @@ Public Class ClasseNFEImp
         Dim Conn As New CentralCompumate.Net.Connection
         Dim Cmdr As New CentralCompumate.Net.Commander
         Dim RcrdPesquisa As New CentralCompumate.Net.Recordset
-        Dim NFEMovimento As CentralCompumate.Net.Recordset, I As String, Pdf As Centralnfe.net.PDFNFe
+        Dim NFEMovimento As CentralCompumate.Net.Recordset, I As String, Pdf As CentralNFe.Net.PDFNFe
         Espelho = False
         ' byControle is concatenated into every query of this method, so a non-numeric value ends
         ' the call here with False.
@@ -66,7 +66,7 @@ Public Class ClasseNFEImp
             Exit Function
         End If
 
-        Dim myNFE As New Centralnfe.net.NFE(Cmdr, Conn)
+        Dim myNFE As New CentralNFe.Net.NFE(Cmdr, Conn)
         Dim RcrdNota As New CentralCompumate.Net.Recordset
         RcrdNota.Open("select * from Movimento where Controle = " & byControle, Conn, )
         If Not (RcrdNota.EOF) Then
@@ -161,7 +161,7 @@ Public Class ClasseNFEImp
             Exit Function
         End If
 
-        Pdf = New Centralnfe.net.PDFNFe(Cmdr, Conn)
+        Pdf = New CentralNFe.Net.PDFNFe(Cmdr, Conn)
         Try
             If Not (IO.Directory.Exists(Cmdr.Path & "\")) Then
                 IO.Directory.CreateDirectory(Cmdr.Path & "\")
@@ -667,7 +667,7 @@ Public Class ClasseNFEImp
             Cmdr.Caminho = byCaminho
             Cmdr.Servidor = Conn.Server
             Cmdr.Usuario = Conn.uid
-            Cmdr.Senha = Conn.Pwd
+            Cmdr.Senha = Conn.pwd
             If Not (Cmdr.ConectarBase(Conn, Conn.Database, E)) Then
                 MsgBox(E, MsgBoxStyle.Critical, "Mensagem")
                 Exit Function
@@ -916,7 +916,7 @@ Public Class ClasseNFEImp
             Cmdr.Caminho = byCaminho
             Cmdr.Servidor = Conn.Server
             Cmdr.Usuario = Conn.uid
-            Cmdr.Senha = Conn.Pwd
+            Cmdr.Senha = Conn.pwd
             If Not (Cmdr.ConectarBase(Conn, Conn.Database, E)) Then
                 MsgBox(E, MsgBoxStyle.Critical, "Mensagem")
                 Exit Function
@@ -1041,7 +1041,7 @@ Public Class ClasseNFEImp
                 Cmdr.Caminho = byCaminho
                 Cmdr.Servidor = Conn.Server
                 Cmdr.Usuario = Conn.uid
-                Cmdr.Senha = Conn.Pwd
+                Cmdr.Senha = Conn.pwd
                 If Not (Cmdr.ConectarBase(Conn, Conn.Database, E)) Then
                     MsgBox(E, MsgBoxStyle.Critical, "Mensagem")
                     Exit Function
@@ -1385,8 +1385,8 @@ Public Class ClasseNFEImp
     ''' </summary>
     Public Function ImprimirVisualizarSalvarCupom(byControles As String, byConexao As String, byCaminho As String, Optional byVisualizar As Boolean = False, Optional ByRef byImpressora As String = "", Optional byConteudoTipo As String = "", Optional byCaminhoNomeArquivo As String = "") As Boolean Implements NFEImp.ImprimirVisualizarSalvarCupom
         Dim Rcrd As New CentralCompumate.Net.Recordset, RcrdCupom As New CentralCompumate.Net.Recordset, Conn As New CentralCompumate.Net.Connection
-        Dim commander As New CentralCompumate.Net.Commander, SQL As String, Pasta As String = My.Application.Info.DirectoryPath, I As String, M As String, PDF As Centralnfe.net.NFCePDF
-        M = "" : I = "" : PDF = New Centralnfe.net.NFCePDF()
+        Dim commander As New CentralCompumate.Net.Commander, SQL As String, Pasta As String = My.Application.Info.DirectoryPath, I As String, M As String, PDF As CentralNFe.Net.NFCePDF
+        M = "" : I = "" : PDF = New CentralNFe.Net.NFCePDF()
         Conn.ConnectionString = byConexao
         commander.Caminho = byCaminho
         commander.Servidor = Conn.Server
@@ -1452,7 +1452,7 @@ Public Class ClasseNFEImp
                     ' "C:\App\Visualizacao\Visualizacaouser1_1_2_345_1.pdf".
                     M = Pasta & "Visualizacao" & Environment.UserName & "_" & Rcrd.Fields("FilialNFE") & "_" & Rcrd.Fields("SerieNFE") & "_" & Rcrd.Fields("NotaNFE") & "_" & RcrdCupom.Fields("Sequencia") & ".pdf"
                 End If
-                PDF = New Centralnfe.net.NFCePDF()
+                PDF = New CentralNFe.Net.NFCePDF()
                 PDF.MontarPDF(RcrdCupom.Fields("Conteudo"), byVisualizar, byImpressora, Rcrd.Fields("LogoBase64"), commander.ValNull(Rcrd.Fields("QRCodeLink"), ""), M, True, False)
                 PDF.Dispose()
                 If I <> "" Then I = I & vbNewLine
@@ -1492,7 +1492,7 @@ Public Class ClasseNFEImp
 
         Dim Conn As New CentralCompumate.Net.Connection
         Dim Cmdr As New CentralCompumate.Net.Commander
-        Dim C As String, Pdf As centralCTe.net.PDFCTe
+        Dim C As String, Pdf As CentralCTe.Net.PDFCTe
         EspelhoCTeXMLTerceiros = False
         Conn.ConnectionString = byConexao
         Cmdr.Caminho = byCaminho
