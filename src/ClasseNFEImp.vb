@@ -50,7 +50,7 @@ Public Class ClasseNFEImp
         Dim Conn As New CentralCompumate.Net.Connection
         Dim Cmdr As New CentralCompumate.Net.Commander
         Dim RcrdPesquisa As New CentralCompumate.Net.Recordset
-        Dim NFEMovimento As CentralCompumate.Net.Recordset, I As String, Pdf As CentralNFe.Net.PDFNFe
+        Dim NFEMovimento As CentralCompumate.Net.Recordset, Arquivo As String, Pdf As CentralNFe.Net.PDFNFe
         Espelho = False
         ' byControle is concatenated into every query of this method, so a non-numeric value ends
         ' the call here with False.
@@ -171,11 +171,11 @@ Public Class ClasseNFEImp
         End Try
         ' Example: notanfe 123, protocolo 456 and Versao 4 give "<Path>\NFe_123_456_v4-procNFe",
         ' and ".pdf" is added wherever the name is used.
-        I = Cmdr.Path & "\NFe_" & RcrdPesquisa.Fields("notanfe") & "_" & RcrdPesquisa.Fields("protocolo") & "_v" & RcrdPesquisa.Fields("Versao") & "-procNFe"
+        Arquivo = Cmdr.Path & "\NFe_" & RcrdPesquisa.Fields("notanfe") & "_" & RcrdPesquisa.Fields("protocolo") & "_v" & RcrdPesquisa.Fields("Versao") & "-procNFe"
         Try
-            Pdf.Processar(I & ".pdf", Cmdr.Caminho & "\nfe", NFEMovimento("xml"), "", Cmdr.Caminho & "\NFE\logotipo" & RcrdPesquisa.Fields("FilialNFe") & ".jpg", RcrdPesquisa.Fields("FilialNFe"), RcrdPesquisa.Fields("StatusCancelar"), False)
+            Pdf.Processar(Arquivo & ".pdf", Cmdr.Caminho & "\nfe", NFEMovimento("xml"), "", Cmdr.Caminho & "\NFE\logotipo" & RcrdPesquisa.Fields("FilialNFe") & ".jpg", RcrdPesquisa.Fields("FilialNFe"), RcrdPesquisa.Fields("StatusCancelar"), False)
         Catch ex As Exception
-            MsgBox("Não foi possível gerar arquivo: " & I & ".pdf - erro: " & ex.Message)
+            MsgBox("Não foi possível gerar arquivo: " & Arquivo & ".pdf - erro: " & ex.Message)
             Conn.Close()
             Exit Function
         End Try
@@ -185,11 +185,11 @@ Public Class ClasseNFEImp
             ' program, and any other value uses the internal viewer. Every show and print method
             ' here reads the same switch.
             If Cmdr.ValNull(GetSetting("Compumate", "DOCE", "AbrirComAplicativoPDFPadrao", "0"), "**") = 1 Then
-                Process.Start(I & ".pdf")
+                Process.Start(Arquivo & ".pdf")
             Else
                 Dim frm As New frmPDF
                 frm.Text = "ESPELHO"
-                frm.PdfViewer1.Document = PdfiumViewer.PdfDocument.Load(I & ".pdf")
+                frm.PdfViewer1.Document = PdfiumViewer.PdfDocument.Load(Arquivo & ".pdf")
                 ' CutMargin is the default print mode; "ReduzirPaginaMuitoGrande" equal to 1
                 ' switches it to ShrinkToMargin.
                 frm.PdfViewer1.DefaultPrintMode = PdfiumViewer.PdfPrintMode.CutMargin
@@ -198,7 +198,7 @@ Public Class ClasseNFEImp
                 frm.Show()
             End If
         Catch ex As Exception
-            MsgBox("Não foi possível abrir arquivo: " & I & ".pdf - erro: " & ex.Message)
+            MsgBox("Não foi possível abrir arquivo: " & Arquivo & ".pdf - erro: " & ex.Message)
             Conn.Close()
             Exit Function
         End Try
@@ -1385,8 +1385,8 @@ Public Class ClasseNFEImp
     ''' </summary>
     Public Function ImprimirVisualizarSalvarCupom(byControles As String, byConexao As String, byCaminho As String, Optional byVisualizar As Boolean = False, Optional ByRef byImpressora As String = "", Optional byConteudoTipo As String = "", Optional byCaminhoNomeArquivo As String = "") As Boolean Implements NFEImp.ImprimirVisualizarSalvarCupom
         Dim Rcrd As New CentralCompumate.Net.Recordset, RcrdCupom As New CentralCompumate.Net.Recordset, Conn As New CentralCompumate.Net.Connection
-        Dim commander As New CentralCompumate.Net.Commander, SQL As String, Pasta As String = My.Application.Info.DirectoryPath, I As String, M As String, PDF As CentralNFe.Net.NFCePDF
-        M = "" : I = "" : PDF = New CentralNFe.Net.NFCePDF()
+        Dim commander As New CentralCompumate.Net.Commander, SQL As String, Pasta As String = My.Application.Info.DirectoryPath, Arquivos As String, Arquivo As String, PDF As CentralNFe.Net.NFCePDF
+        Arquivo = "" : Arquivos = "" : PDF = New CentralNFe.Net.NFCePDF()
         Conn.ConnectionString = byConexao
         commander.Caminho = byCaminho
         commander.Servidor = Conn.Server
@@ -1445,18 +1445,18 @@ Public Class ClasseNFEImp
 
             Do While Not RcrdCupom.EOF
                 If byCaminhoNomeArquivo = "" Then
-                    M = ""
+                    Arquivo = ""
                 Else
                     ' Example with byVisualizar True, application folder "C:\App" and user
                     ' "user1": filial 1, serie 2, nota 345 and Sequencia 1 give
                     ' "C:\App\Visualizacao\Visualizacaouser1_1_2_345_1.pdf".
-                    M = Pasta & "Visualizacao" & Environment.UserName & "_" & Rcrd.Fields("FilialNFE") & "_" & Rcrd.Fields("SerieNFE") & "_" & Rcrd.Fields("NotaNFE") & "_" & RcrdCupom.Fields("Sequencia") & ".pdf"
+                    Arquivo = Pasta & "Visualizacao" & Environment.UserName & "_" & Rcrd.Fields("FilialNFE") & "_" & Rcrd.Fields("SerieNFE") & "_" & Rcrd.Fields("NotaNFE") & "_" & RcrdCupom.Fields("Sequencia") & ".pdf"
                 End If
                 PDF = New CentralNFe.Net.NFCePDF()
-                PDF.MontarPDF(RcrdCupom.Fields("Conteudo"), byVisualizar, byImpressora, Rcrd.Fields("LogoBase64"), commander.ValNull(Rcrd.Fields("QRCodeLink"), ""), M, True, False)
+                PDF.MontarPDF(RcrdCupom.Fields("Conteudo"), byVisualizar, byImpressora, Rcrd.Fields("LogoBase64"), commander.ValNull(Rcrd.Fields("QRCodeLink"), ""), Arquivo, True, False)
                 PDF.Dispose()
-                If I <> "" Then I = I & vbNewLine
-                I = I & M
+                If Arquivos <> "" Then Arquivos = Arquivos & vbNewLine
+                Arquivos = Arquivos & Arquivo
 
                 RcrdCupom.MoveNext()
             Loop
@@ -1464,13 +1464,13 @@ Public Class ClasseNFEImp
             Rcrd.MoveNext()
         Loop
 
-        If I <> "" And byVisualizar Then
+        If Arquivos <> "" And byVisualizar Then
             If byCaminhoNomeArquivo = "" Then
                 byCaminhoNomeArquivo = Pasta & "Visualizacao" & Environment.UserName & ".pdf"
             Else
                 byVisualizar = False
             End If
-            If Not (CreateMergedPDF(byCaminhoNomeArquivo, I)) Then
+            If Not (CreateMergedPDF(byCaminhoNomeArquivo, Arquivos)) Then
                 Conn.Close()
                 Return False
             End If
