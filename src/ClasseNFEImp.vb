@@ -371,9 +371,9 @@ Public Class ClasseNFEImp
 
         Dim xmlDoc = New Xml.XmlDocument()
         Dim Nota As Xml.XmlElement = xmlDoc.CreateElement("nfeProc", xmlNameSpace)
-        Dim xmlDoc2 As Xml.XmlDocumentFragment, xmlDoc3 As Xml.XmlDocument, Protocolo As Xml.XmlElement
+        Dim Fragmento As Xml.XmlDocumentFragment, xmlDocProt As Xml.XmlDocument, Protocolo As Xml.XmlElement
 
-        xmlDoc3 = New Xml.XmlDocument
+        xmlDocProt = New Xml.XmlDocument
         Protocolo = Nothing
         ' The declaration says UTF-8, and the writer below uses UTF-8 without a byte order mark,
         ' so the two agree.
@@ -382,29 +382,29 @@ Public Class ClasseNFEImp
         Nota.SetAttribute("versao", byVersao)
         xmlDoc.AppendChild(Nota)
 
-        xmlDoc2 = xmlDoc.CreateDocumentFragment
-        xmlDoc2.InnerXml = byXML
-        Nota.AppendChild(xmlDoc2)
+        Fragmento = xmlDoc.CreateDocumentFragment
+        Fragmento.InnerXml = byXML
+        Nota.AppendChild(Fragmento)
 
         If Trim(byXMLProt) <> "" Then
-            xmlDoc3.LoadXml(byXMLProt)
+            xmlDocProt.LoadXml(byXMLProt)
             ' Takes the first protNFe with cStat "100" and chNFe equal to byChave. When none
             ' matches, Protocolo is left at the last protNFe examined, and that one is written.
             ' Each protNFe must have cStat and chNFe, because And evaluates both sides and Item(0)
             ' is Nothing when the element is missing.
-            For i As Long = 0 To xmlDoc3.GetElementsByTagName("protNFe").Count - 1
-                Protocolo = xmlDoc3.GetElementsByTagName("protNFe").Item(i)
+            For i As Long = 0 To xmlDocProt.GetElementsByTagName("protNFe").Count - 1
+                Protocolo = xmlDocProt.GetElementsByTagName("protNFe").Item(i)
                 If Protocolo.GetElementsByTagName("cStat").Item(0).InnerText = "100" And _
                 Protocolo.GetElementsByTagName("chNFe").Item(0).InnerText = byChave Then
                     Exit For
                 End If
             Next
 
-            xmlDoc2 = xmlDoc.CreateDocumentFragment
+            Fragmento = xmlDoc.CreateDocumentFragment
             ' With no protNFe at all, Protocolo stays Nothing and an empty fragment is appended,
             ' so the file holds only the note.
-            If Not (IsNothing(Protocolo)) Then xmlDoc2.InnerXml = Protocolo.OuterXml
-            Nota.AppendChild(xmlDoc2)
+            If Not (IsNothing(Protocolo)) Then Fragmento.InnerXml = Protocolo.OuterXml
+            Nota.AppendChild(Fragmento)
         End If
 
         Dim SW As New IO.StreamWriter(byArquivo, False, New System.Text.UTF8Encoding(False), 512)
@@ -429,7 +429,7 @@ Public Class ClasseNFEImp
 
         Dim xmlDoc = New Xml.XmlDocument()
         Dim Nota As Xml.XmlElement = xmlDoc.CreateElement("procCancNFe", xmlNameSpace)
-        Dim xmlDoc2 As Xml.XmlDocumentFragment, xmlDocAux As Xml.XmlDocument, ProtocoloCancel As Xml.XmlElement
+        Dim Fragmento As Xml.XmlDocumentFragment, xmlDocAux As Xml.XmlDocument, ProtocoloCancel As Xml.XmlElement
 
         xmlDocAux = New Xml.XmlDocument
         ProtocoloCancel = Nothing
@@ -441,9 +441,9 @@ Public Class ClasseNFEImp
         ' byXMLcancNFe must contain a cancNFe element. Only its outer XML text is copied, so
         ' xmlDocAux can be reloaded below without touching Nota.
         xmlDocAux.LoadXml(byXMLcancNFe)
-        xmlDoc2 = xmlDoc.CreateDocumentFragment
-        xmlDoc2.InnerXml = xmlDocAux.GetElementsByTagName("cancNFe").Item(0).OuterXml
-        Nota.AppendChild(xmlDoc2)
+        Fragmento = xmlDoc.CreateDocumentFragment
+        Fragmento.InnerXml = xmlDocAux.GetElementsByTagName("cancNFe").Item(0).OuterXml
+        Nota.AppendChild(Fragmento)
 
         If Trim(byXMLretCancNFe) <> "" Then
             xmlDocAux.LoadXml(byXMLretCancNFe)
@@ -457,9 +457,9 @@ Public Class ClasseNFEImp
                     Exit For
                 End If
             Next
-            xmlDoc2 = xmlDoc.CreateDocumentFragment
-            xmlDoc2.InnerXml = ProtocoloCancel.OuterXml
-            Nota.AppendChild(xmlDoc2)
+            Fragmento = xmlDoc.CreateDocumentFragment
+            Fragmento.InnerXml = ProtocoloCancel.OuterXml
+            Nota.AppendChild(Fragmento)
         End If
 
         Dim SW As New IO.StreamWriter(byArquivo, False, New System.Text.UTF8Encoding(False), 512)
