@@ -31,7 +31,7 @@ Public Class frmVisualizar
                 If strLinha Is Nothing Then Exit Do
                 intContador = intContador + 1
                 List.Items.Add(Format(intContador, "000") & "   " & strLinha)
-            Loop Until strLinha Is Nothing
+            Loop
         End Using
         Web.Navigate(New Uri(My.Application.Info.DirectoryPath & "\nfe.xml"))
         DS = byDS
